@@ -127,6 +127,7 @@ Namespace Installation
                         RegisterTriggers(PluginSubKey & stringToTest, regKey)
                     End If
                 Next
+                regKey_T2.Close()
             Else
                 ' A missing base key only fails when plugins or toolbars are defined. Triggered
                 ' scripts alone are skipped silently.
@@ -170,6 +171,7 @@ Namespace Installation
                     regKey.SetValue("Type", 1, RegistryValueKind.DWord)
                     regKey.SetValue("Width", 0, RegistryValueKind.DWord)
                 End If
+                regKey.Close()
 
             Catch ex As Exception
                 Throw New InstallException("Failed to RegisterE3Objects, the defined Plugins could not be added. This may occure cause you do not have permission to add them, or the setup was run in 'only for user' mode")
@@ -183,16 +185,17 @@ Namespace Installation
         Private Sub RegisterTriggers(ByVal regPath As String, ByVal regKey As RegistryKey)
             For Each script In _initContext.TriggeredScripts
                 Dim scriptPath As String = script.Path
-                ' "%APPDATA%\x.vbs" is not rooted, so it gets TARGETDIR prefixed before the
-                ' variables are expanded.
+                ' "%APPDATA%\x.vbs" is expanded first, so it gets no TARGETDIR prefixed once the
+                ' variable gives a rooted path.
+                scriptPath = Environment.ExpandEnvironmentVariables(scriptPath)
                 If Not Path.IsPathRooted(scriptPath) Then
-                    scriptPath = Path.Combine(_targetdir, script.Path)
+                    scriptPath = Path.Combine(_targetdir, scriptPath)
                     scriptPath = Path.GetFullPath(scriptPath)
                 End If
-                scriptPath = Environment.ExpandEnvironmentVariables(scriptPath)
 
                 Dim scriptsKey As RegistryKey = regKey.CreateSubKey(regPath & "\Triggered-Scripts\")
                 scriptsKey.SetValue(script.Name, scriptPath)
+                scriptsKey.Close()
             Next
         End Sub
 
@@ -254,6 +257,7 @@ Namespace Installation
                             UnRegisterTriggers(PluginSubKey & stringToTest, regKey)
                         End If
                     Next
+                    regKey_T2.Close()
                 End If
 
             Catch ex As Exception
@@ -293,6 +297,7 @@ Namespace Installation
                     Catch ex As Exception
                         Context.LogMessage("Trigger '" & script.Name & "' could not be unregistered!")
                     End Try
+                    scriptsKey.Close()
 
                 End If
             Next

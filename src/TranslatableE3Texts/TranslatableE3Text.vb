@@ -10,7 +10,8 @@ Namespace TranslatableE3Texts
                 Throw New ArgumentNullException("text")
             End If
 
-            _formatText = text
+            ' Literal braces are doubled, so String.Format in ToString gives them back as they were.
+            _formatText = text.Replace("{", "{{").Replace("}", "}}")
             _translatableTexts = New List(Of TranslatableText)
 
             If text = String.Empty Then

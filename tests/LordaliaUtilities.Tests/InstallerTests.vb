@@ -30,6 +30,7 @@ Public Class InstallerTests
             initContext.AddToolbar("Bar", "Lordalia.Bar", 120)
             initContext.AddTriggeredScript("Relative", "scripts/run.vbs")
             initContext.AddTriggeredScript("Rooted", RootedScript)
+            initContext.AddTriggeredScript("Expanded", "%LORDALIA_SCRIPT%")
             initContext.AddEnvironmentVariable("LORDALIA_TEST", "1")
         End Sub
 
@@ -87,6 +88,7 @@ Public Class InstallerTests
     Public Sub Install_PerMachine_WritesEveryEntryForEachNumericVersion()
         Registry.LocalMachine.CreateSubKey(VersionsKey & "11.0")
         Registry.LocalMachine.CreateSubKey(VersionsKey & "Common")
+        Environment.SetEnvironmentVariable("LORDALIA_SCRIPT", RootedScript)
 
         Call New SetupInstaller().RunInstall("TARGETDIR=" & TargetDir)
 
@@ -106,6 +108,7 @@ Public Class InstallerTests
         Dim scriptsKey = Scripts(Registry.LocalMachine, "11.0")
         Assert.Equal(Path.Combine(TargetDir, "scripts", "run.vbs"), scriptsKey.GetValue("Relative"))
         Assert.Equal(RootedScript, scriptsKey.GetValue("Rooted"))
+        Assert.Equal(RootedScript, scriptsKey.GetValue("Expanded"))
         Assert.Null(Registry.LocalMachine.OpenSubKey(VersionsKey & "Common\Plugins"))
     End Sub
 

@@ -20,6 +20,9 @@ Public Class TextAndPathTests
         Assert.Equal("Main Line", description.Value)
         Assert.Equal(TranslatableText.NoProjectLanguage, description.ProjectLanguages)
         Assert.Equal("Pump &#42;/3 on &Main Line;", parser.ToString)
+
+        parser.Parse("Set {x} to &#42;")
+        Assert.Equal("Set {x} to &#42;", parser.ToString)
     End Sub
 
     <Fact>
