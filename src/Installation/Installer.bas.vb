@@ -112,9 +112,9 @@ Namespace Installation
             Dim pluginEntry As Plugin
             Dim toolbarEntry As Toolbar
 
-            Dim regKey_T2 As RegistryKey = regKey.OpenSubKey(PluginSubKey)
-            If regKey_T2 IsNot Nothing Then
-                For Each stringToTest In regKey_T2.GetSubKeyNames
+            Dim versionsKey As RegistryKey = regKey.OpenSubKey(PluginSubKey)
+            If versionsKey IsNot Nothing Then
+                For Each stringToTest In versionsKey.GetSubKeyNames
                     ' With en-GB and NumberStyles.Number, "11.0" and "1,000" parse, while "Common"
                     ' is skipped.
                     If Single.TryParse(stringToTest, styles, culture, value) Then
@@ -127,7 +127,7 @@ Namespace Installation
                         RegisterTriggers(PluginSubKey & stringToTest, regKey)
                     End If
                 Next
-                regKey_T2.Close()
+                versionsKey.Close()
             Else
                 ' A missing base key only fails when plugins or toolbars are defined. Triggered
                 ' scripts alone are skipped silently.
@@ -244,9 +244,9 @@ Namespace Installation
                 Dim pluginEntry As Plugin
                 Dim toolbarEntry As Toolbar
 
-                Dim regKey_T2 As RegistryKey = regKey.OpenSubKey(PluginSubKey)
-                If regKey_T2 IsNot Nothing Then
-                    For Each stringToTest In regKey_T2.GetSubKeyNames
+                Dim versionsKey As RegistryKey = regKey.OpenSubKey(PluginSubKey)
+                If versionsKey IsNot Nothing Then
+                    For Each stringToTest In versionsKey.GetSubKeyNames
                         If Single.TryParse(stringToTest, styles, culture, value) Then
                             For Each pluginEntry In _initContext.Plugins
                                 UnRegisterPlugin(PluginSubKey & stringToTest, pluginEntry)
@@ -257,7 +257,7 @@ Namespace Installation
                             UnRegisterTriggers(PluginSubKey & stringToTest, regKey)
                         End If
                     Next
-                    regKey_T2.Close()
+                    versionsKey.Close()
                 End If
 
             Catch ex As Exception
