@@ -24,8 +24,7 @@ Namespace TranslatableE3Texts
             ' {1}".
             Dim regexProperty As New Regex("(?:(&#)(\d+)|(&)(\w+(?: \w+)*?));(?:\/(\d+))?")
             For Each match As Match In regexProperty.Matches(text)
-                ' -1 equals TranslatableText.NoProjectLanguage.
-                Dim projectLanguages As Integer = -1
+                Dim projectLanguages As Integer = TranslatableE3Texts.TranslatableText.NoProjectLanguage
                 If match.Groups(5).Success Then
                     ' A digit run too large for Integer makes CInt throw an OverflowException.
                     projectLanguages = CInt(match.Groups(5).Value)
